@@ -1,0 +1,4 @@
+Namespace dortaTor
+Public Class LockObject
+End Class
+End Namespace
