@@ -1,7 +1,7 @@
 Namespace dortaTor
 Public Class frmMain
     Private m_Client As Net.Sockets.UDPClient = New Net.Sockets.UDPClient()
-    Private m_EndPoint As Net.IPEndPoint = New Net.IPEndPoint(Net.IPAddress.Broadcast, 20555)
+    Private m_EndPoint As Net.IPEndPoint = New Net.IPEndPoint(Net.IPAddress.Parse(My.Settings.DiscoveryAddress), 20555)
     Private m_Server As DesktopCapture.CaptureServer
 
     Private m_HostName() As Byte = New Byte() {}

@@ -20,6 +20,15 @@ Namespace dortaTor.DesktopCapture
             End Set
         End Property
 
+        ''' <summary>
+        ''' The number of protocol clients connected now.
+        ''' </summary>
+        Public ReadOnly Property Connections As Integer
+            Get
+                Return m_Protocol.Connections
+            End Get
+        End Property
+
         Public Sub New()
             m_Protocol = New SimpleProtocol(20555)
 
