@@ -116,10 +116,10 @@ Namespace dortaTor
         ''' </summary>
         Private Sub _Close()
             If Threading.Interlocked.Exchange(m_Closed, 1) = 0 Then
-                m_Client.Close()
                 SyncLock m_Server.m_Connections
                     m_Server.m_Connections.Remove(Me)
                 End SyncLock
+                m_Client.Close()
                 m_Server._RaiseClosed(Me)
             End If
         End Sub

@@ -25,8 +25,7 @@ namespace Foundation
     [AttributeUsage(AttributeTargets.Constructor | AttributeTargets.Method)]
     public sealed class ExportAttribute : Attribute
     {
-        public ExportAttribute(string selector) { Selector = selector; }
-        public string Selector { get; }
+        public ExportAttribute(string selector) { }
     }
 
     [AttributeUsage(AttributeTargets.Property)]

@@ -34,8 +34,11 @@ Public Class CaptureTests
     Public Sub Rectangle_frames_decode_to_the_screen_and_a_new_setup_replaces_the_capture()
         Dim red As Form = Solid("Red", New Rectangle(100, 100, 200, 150), Color.Red)
         Using server As New CaptureServer(), c As New Client()
-            Assert.Equal("Setup Successful", String.Join(" ", c.Setup(0, New Rectangle(140, 140, 64, 48), False, Compression.PNG).Arguments))
+            ' An empty rectangle never gives a frame.
+            c.Setup(0, Rectangle.Empty, False, Compression.PNG)
+            Threading.Thread.Sleep(200)
             Assert.Equal("Not Ready", String.Join(" ", c.Request("Capture").Arguments))
+            Assert.Equal("Setup Successful", String.Join(" ", c.Setup(0, New Rectangle(140, 140, 64, 48), False, Compression.PNG).Arguments))
             Dim png As SimpleProtocolArgs = c.Capture()
             Assert.Equal(New String() {"64", "48"}, png.Arguments)
             Assert.Equal(&H89, png.Data(0))
@@ -94,9 +97,9 @@ Public Class CaptureTests
             Assert.Equal(New String() {"200", "100"}, c.Capture(Function(b) b.Width = 200 And b.Height = 100).Arguments)
 
             blue.Invoke(Sub() blue.Hide())
-            Threading.Thread.Sleep(1500)
-            c.Capture()
-            Assert.Equal(New String() {"200", "100"}, c.Capture().Arguments)
+            Dim gone As SimpleProtocolArgs = c.Capture(Function(b) b.GetPixel(100, 50).ToArgb() <> Color.Blue.ToArgb())
+            Assert.Equal(New String() {"200", "100"}, gone.Arguments)
+            Assert.NotEqual(Color.Blue.ToArgb(), Client.Frame(gone).GetPixel(100, 50).ToArgb())
         End Using
         Close(blue)
     End Sub

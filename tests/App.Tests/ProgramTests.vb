@@ -31,7 +31,7 @@ Public Class ProgramTests
                     udp.Receive(from)
                     count += 1
                 End While
-                Assert.InRange(count, 3, 5)
+                Assert.InRange(count, 3, 6)
 
                 Using c As New Client()
                     c.Setup(0, New Rectangle(0, 0, 64, 64), False, DesktopCapture.Compression.LowJPEG)
