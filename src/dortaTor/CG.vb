@@ -4,16 +4,35 @@ Namespace dortaTor
 Public NotInheritable Class CG
     ''' <summary>
     ''' Location and Length give the first UTF-16 unit and the unit count handed to
-    ''' CFStringGetCharacters.
+    ''' CFStringGetCharacters. Each is a CFIndex, 64 bits in a 64-bit process.
     ''' </summary>
     Public Structure CFRange
-        Public Location As Integer
-        Public Length As Integer
+        Public Location As Long
+        Public Length As Long
 
         Public Sub New(l As Integer, len As Integer)
             Location = l
             Length = len
         End Sub
+    End Structure
+
+    ''' <summary>
+    ''' The native CGRect: four CGFloats, which are doubles in a 64-bit process. It converts to and
+    ''' from the RectangleF that the rest of the program uses.
+    ''' </summary>
+    Public Structure CGRect
+        Public X As Double
+        Public Y As Double
+        Public Width As Double
+        Public Height As Double
+
+        Public Shared Widening Operator CType(ByVal r As RectangleF) As CGRect
+            Return New CGRect With {.X = r.X, .Y = r.Y, .Width = r.Width, .Height = r.Height}
+        End Operator
+
+        Public Shared Narrowing Operator CType(ByVal r As CGRect) As RectangleF
+            Return New RectangleF(r.X, r.Y, r.Width, r.Height)
+        End Operator
     End Structure
 
     ''' <summary>
@@ -372,8 +391,8 @@ Public NotInheritable Class CG
                             If selectors = (selectors Or CGWindowSelectors.Bounds) Then
                                 Dim boundsValue As IntPtr = CFDictionaryGetValue(item, cfBoundsKey)
                                 If boundsValue <> IntPtr.Zero Then
-                                    ' Bounds is filled in place through the ByRef parameter. If
-                                    ' the key is absent, it stays RectangleF.Empty.
+                                    ' Bounds is filled through the ByRef parameter, converted
+                                    ' from CGRect. If the key is absent, it stays RectangleF.Empty.
                                     CGRectMakeWithDictionaryRepresentation(boundsValue, window.Bounds)
                                 End If
                             End If
@@ -418,11 +437,11 @@ Public NotInheritable Class CG
 
     ' Rectangles
     <System.Runtime.InteropServices.DllImport("/System/Library/Frameworks/ApplicationServices.framework/Versions/A/Frameworks/CoreGraphics.framework/CoreGraphics")>
-    Public Shared Function CGRectMakeWithDictionaryRepresentation(ByVal theDict As IntPtr, <System.Runtime.InteropServices.Out()> ByRef rect As RectangleF) As Boolean
+    Public Shared Function CGRectMakeWithDictionaryRepresentation(ByVal theDict As IntPtr, <System.Runtime.InteropServices.Out()> ByRef rect As CGRect) As Boolean
     End Function
 
     <System.Runtime.InteropServices.DllImport("/System/Library/Frameworks/ApplicationServices.framework/Versions/A/Frameworks/CoreGraphics.framework/CoreGraphics")>
-    Public Shared Function CGRectCreateDictionaryRepresentation(ByVal rect As RectangleF) As IntPtr
+    Public Shared Function CGRectCreateDictionaryRepresentation(ByVal rect As CGRect) As IntPtr
     End Function
 
 
@@ -462,7 +481,7 @@ Public NotInheritable Class CG
 
     ' Display Screens
     <System.Runtime.InteropServices.DllImport("/System/Library/Frameworks/ApplicationServices.framework/Versions/A/Frameworks/CoreGraphics.framework/CoreGraphics")>
-    Public Shared Function CGGetDisplaysWithRect(ByVal rect As RectangleF, ByVal maxDisplays As UInt32, ByVal activeDspys() As UInt32, ByRef dspyCount As UInt32) As Integer
+    Public Shared Function CGGetDisplaysWithRect(ByVal rect As CGRect, ByVal maxDisplays As UInt32, ByVal activeDspys() As UInt32, ByRef dspyCount As UInt32) As Integer
     End Function
 
     <System.Runtime.InteropServices.DllImport("/System/Library/Frameworks/ApplicationServices.framework/Versions/A/Frameworks/CoreGraphics.framework/CoreGraphics")>
@@ -470,7 +489,7 @@ Public NotInheritable Class CG
     End Function
 
     <System.Runtime.InteropServices.DllImport("/System/Library/Frameworks/ApplicationServices.framework/Versions/A/Frameworks/CoreGraphics.framework/CoreGraphics")>
-    Private Shared Function CGDisplayBounds(displayID As Integer) As RectangleF
+    Private Shared Function CGDisplayBounds(displayID As Integer) As CGRect
     End Function
     Public Shared Function Bounds(displayID As Integer) As RectangleF
         Return CGDisplayBounds(displayID)
@@ -517,7 +536,7 @@ Public NotInheritable Class CG
     End Function
 
     <System.Runtime.InteropServices.DllImport("/System/Library/Frameworks/ApplicationServices.framework/Versions/A/Frameworks/CoreGraphics.framework/CoreGraphics")>
-    Public Shared Function CGDisplayCreateImageForRect(ByVal display As Integer, ByVal rect As RectangleF) As IntPtr
+    Public Shared Function CGDisplayCreateImageForRect(ByVal display As Integer, ByVal rect As CGRect) As IntPtr
     End Function
 
     ' Context
@@ -544,11 +563,11 @@ Public NotInheritable Class CG
 
     ' Coordinate
     <System.Runtime.InteropServices.DllImport("/System/Library/Frameworks/ApplicationServices.framework/Versions/A/Frameworks/CoreGraphics.framework/CoreGraphics")>
-    Public Shared Function CGContextConvertRectToDeviceSpace(ByVal c As IntPtr, ByVal rect As RectangleF) As RectangleF
+    Public Shared Function CGContextConvertRectToDeviceSpace(ByVal c As IntPtr, ByVal rect As CGRect) As CGRect
     End Function
 
     <System.Runtime.InteropServices.DllImport("/System/Library/Frameworks/ApplicationServices.framework/Versions/A/Frameworks/CoreGraphics.framework/CoreGraphics")>
-    Public Shared Function CGContextConvertRectToUserSpace(ByVal c As IntPtr, ByVal rect As RectangleF) As RectangleF
+    Public Shared Function CGContextConvertRectToUserSpace(ByVal c As IntPtr, ByVal rect As CGRect) As CGRect
     End Function
 
 
@@ -560,7 +579,7 @@ Public NotInheritable Class CG
 
     ' Draw
     <System.Runtime.InteropServices.DllImport("/System/Library/Frameworks/ApplicationServices.framework/Versions/A/Frameworks/CoreGraphics.framework/CoreGraphics")>
-    Public Shared Sub CGContextDrawImage(ByVal c As IntPtr, ByVal rect As RectangleF, ByVal image As IntPtr)
+    Public Shared Sub CGContextDrawImage(ByVal c As IntPtr, ByVal rect As CGRect, ByVal image As IntPtr)
     End Sub
 
     <System.Runtime.InteropServices.DllImport("/System/Library/Frameworks/ApplicationServices.framework/Versions/A/Frameworks/CoreGraphics.framework/CoreGraphics")>

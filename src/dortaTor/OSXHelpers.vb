@@ -57,6 +57,14 @@ Namespace dortaTor
             End Function
 
             ''' <summary>
+            ''' The address of CoreFoundation's exported data of that name, such as
+            ''' kCFTypeDictionaryKeyCallBacks.
+            ''' </summary>
+            Public Shared Function CoreFoundationData(ByVal symbol As String) As IntPtr
+                Return GetIndirect(CoreFoundation, symbol, False)
+            End Function
+
+            ''' <summary>
             ''' CoreFoundation's kCFBooleanFalse.
             ''' </summary>
             Public Shared Function CFBooleanFalse() As IntPtr

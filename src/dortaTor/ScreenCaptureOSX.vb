@@ -109,10 +109,11 @@ Namespace dortaTor
 
         ''' <summary>
         ''' Returns a dictionary the caller must release, or Zero. The source rect is made
-        ''' display-local: capture at (2000,100) on a display at (1920,0) gives (80,100).
+        ''' display-local: capture at (2000,100) on a display at (1920,0) gives (80,100). The CFType
+        ''' callbacks make the keys match the framework's own by their text, and retain keys and values.
         ''' </summary>
         Private Function _CreateDisplayStreamDictionary(display As UInt32) As IntPtr
-            Dim dictRef As IntPtr = CG.CFDictionaryCreateMutable(IntPtr.Zero, 0, IntPtr.Zero, IntPtr.Zero)
+            Dim dictRef As IntPtr = CG.CFDictionaryCreateMutable(IntPtr.Zero, 0, OSXHelpers.Dlfcn.CoreFoundationData("kCFTypeDictionaryKeyCallBacks"), OSXHelpers.Dlfcn.CoreFoundationData("kCFTypeDictionaryValueCallBacks"))
 
             If dictRef <> IntPtr.Zero Then
 
@@ -128,7 +129,9 @@ Namespace dortaTor
                     Key1String = CG.CFStringCreateWithCharacters(IntPtr.Zero, keytemp, keytemp.Length)
                     If Key1String <> IntPtr.Zero Then
                         CG.CFDictionarySetValue(dictRef, Key1String, rectDict)
+                        CG.CFRelease(Key1String)
                     End If
+                    CG.CFRelease(rectDict)
                 End If
 
                 ' The cursor is only ever set explicitly to off. When m_ShowCursor is True no key
@@ -139,6 +142,7 @@ Namespace dortaTor
                     Key2String = CG.CFStringCreateWithCharacters(IntPtr.Zero, keytemp, keytemp.Length)
                     If Key2String <> IntPtr.Zero Then
                         CG.CFDictionarySetValue(dictRef, Key2String, OSXHelpers.Dlfcn.CFBooleanFalse())
+                        CG.CFRelease(Key2String)
                     End If
                 End If
             End If
@@ -197,6 +201,8 @@ Namespace dortaTor
 
                                     'Pass managedIntPtr to the unmanaged version of CFNumberCreate from the Core Foundation framework
                                     cgNumber = CG.CFNumberCreate(IntPtr.Zero, CG.CFNumberType.kCFNumberFloatType, unmanagedCompression)
+                                    ' The number holds a copy of the value.
+                                    Marshal.FreeHGlobal(unmanagedCompression)
 
                                     If cgNumber <> IntPtr.Zero Then
                                         Dim kCGImageDestinationLossyCompressionQuality As IntPtr
@@ -205,7 +211,10 @@ Namespace dortaTor
 
                                         If kCGImageDestinationLossyCompressionQuality <> IntPtr.Zero Then
                                             CG.CFDictionarySetValue(m_CompressionDictionary, kCGImageDestinationLossyCompressionQuality, cgNumber)
+                                            CG.CFRelease(kCGImageDestinationLossyCompressionQuality)
                                         End If
+                                        ' The dictionary's callbacks copy the key and retain the number.
+                                        CG.CFRelease(cgNumber)
                                     End If
                                 End If
 

@@ -1,13 +1,16 @@
 /*
  * Stand-in for the macOS frameworks that src/dortaTor/CG.vb and OSXHelpers.vb call by their paths
  * (CoreFoundation, CoreGraphics, ImageIO, IOKit, IOSurface). It is not Apple's code: a small C
- * library written from those callers, with the types as CG.vb declares them, that works on the X
- * display (Xvfb here). install.sh builds it and links it at each framework path.
+ * library written from those callers, with macOS's own layouts (CGRect of doubles, CFRange of two
+ * 64-bit CFIndex), that works on the X display (Xvfb here). install.sh builds it and links it at
+ * each framework path.
  *
  * - one display, the X screen; the window list is the mapped, named top-level X windows;
  * - a display stream reads frames from the X screen (XGetImage) into a BGRA surface and hands them
  *   to the block from CFRunLoopRunInMode, one a call and about 30 a second;
- * - ImageIO encodes public.jpeg with libturbojpeg and public.png with libpng.
+ * - ImageIO encodes public.jpeg with libturbojpeg and public.png with libpng;
+ * - a dictionary made with no key callbacks matches its keys by pointer and retains nothing, as
+ *   CoreFoundation's does; with callbacks it compares keys by their text and retains both.
  */
 #include <X11/Xlib.h>
 #include <X11/Xutil.h>
@@ -23,13 +26,13 @@
 enum { T_STRING = 1, T_DATA, T_DICT, T_ARRAY, T_NUMBER, T_STATIC, T_STREAM, T_SURFACE, T_IMAGE, T_PROVIDER, T_DEST };
 enum { STATUS_COMPLETE = 0, STATUS_STOPPED = 3 };
 
-typedef struct { float x, y, width, height; } Rect;
-typedef struct { int location, length; } Range;
+typedef struct { double x, y, width, height; } Rect;
+typedef struct { int64_t location, length; } Range;
 
 typedef struct { int type; int refs; } Obj;
 typedef struct { Obj o; int len; uint16_t *chars; } Str;
 typedef struct { Obj o; size_t len, cap; uint8_t *bytes; } Data;
-typedef struct { Obj o; int n, cap; const void **keys, **values; } Dict;
+typedef struct { Obj o; int n, cap; const void *keyCallBacks, *valueCallBacks, **keys, **values; } Dict;
 typedef struct { Obj o; int n; const void **items; } Array;
 typedef struct { Obj o; double value; } Number;
 typedef struct { Obj o; size_t width, height, bytesPerRow; uint8_t *base; } Surface;
@@ -47,7 +50,8 @@ typedef struct { Stream *sources[8]; int n; } RunLoop;
 
 static Obj booleanFalse = { T_STATIC, 1 << 30 }, bundle = { T_STATIC, 1 << 30 }, colorSpace = { T_STATIC, 1 << 30 };
 const void *kCFBooleanFalse = &booleanFalse;
-static char keyCallBacks[64], valueCallBacks[64];
+/* Only their addresses matter here: a dictionary given them compares and retains its keys or values. */
+const char kCFTypeDictionaryKeyCallBacks[48], kCFCopyStringDictionaryKeyCallBacks[48], kCFTypeDictionaryValueCallBacks[40];
 static __thread RunLoop runLoop;
 static pthread_mutex_t lock = PTHREAD_MUTEX_INITIALIZER;
 static Display *display;
@@ -80,8 +84,8 @@ void *CFRelease(const void *p) {
     case T_DATA: free(((Data *)o)->bytes); break;
     case T_DICT:
         for (int i = 0; i < ((Dict *)o)->n; i++) {
-            CFRelease(((Dict *)o)->keys[i]);
-            CFRelease(((Dict *)o)->values[i]);
+            if (((Dict *)o)->keyCallBacks) CFRelease(((Dict *)o)->keys[i]);
+            if (((Dict *)o)->valueCallBacks) CFRelease(((Dict *)o)->values[i]);
         }
         free(((Dict *)o)->keys);
         free(((Dict *)o)->values);
@@ -135,8 +139,9 @@ static int equalText(const Str *s, const char *text) {
     return 1;
 }
 
-static int equalKeys(const Obj *a, const Obj *b) {
+static int equalKeys(const Dict *d, const Obj *a, const Obj *b) {
     if (a == b) return 1;
+    if (!d->keyCallBacks) return 0;
     if (a->type != T_STRING || b->type != T_STRING) return 0;
     const Str *x = (const Str *)a, *y = (const Str *)b;
     return x->len == y->len && memcmp(x->chars, y->chars, x->len * 2) == 0;
@@ -157,23 +162,31 @@ static void append(Data *d, const void *bytes, size_t n) {
     d->len += n;
 }
 
-/* CFDictionary: keys compared by their text; keys and values are retained */
+/* CFDictionary: with no key callbacks keys are compared by pointer, else by their text; keys and
+ * values are retained only when their callbacks are given */
 
-void *CFDictionaryCreateMutable(void *allocator, uint32_t capacity, void *keyCallBacks, void *valueCallBacks) {
-    return make(T_DICT, sizeof(Dict));
+void *CFDictionaryCreateMutable(void *allocator, long capacity, const void *keyCallBacks, const void *valueCallBacks) {
+    Dict *d = make(T_DICT, sizeof(Dict));
+    d->keyCallBacks = keyCallBacks;
+    d->valueCallBacks = valueCallBacks;
+    return d;
+}
+
+static Dict *typeDictionary(void) {
+    return CFDictionaryCreateMutable(NULL, 0, kCFTypeDictionaryKeyCallBacks, kCFTypeDictionaryValueCallBacks);
 }
 
 const void *CFDictionaryGetValue(Dict *d, const void *key) {
     for (int i = 0; i < d->n; i++)
-        if (equalKeys(d->keys[i], key)) return d->values[i];
+        if (equalKeys(d, d->keys[i], key)) return d->values[i];
     return NULL;
 }
 
 void CFDictionarySetValue(Dict *d, const void *key, const void *value) {
-    CFRetain(value);
+    if (d->valueCallBacks) CFRetain(value);
     for (int i = 0; i < d->n; i++)
-        if (equalKeys(d->keys[i], key)) {
-            CFRelease(d->values[i]);
+        if (equalKeys(d, d->keys[i], key)) {
+            if (d->valueCallBacks) CFRelease(d->values[i]);
             d->values[i] = value;
             return;
         }
@@ -182,7 +195,7 @@ void CFDictionarySetValue(Dict *d, const void *key, const void *value) {
         d->keys = realloc(d->keys, d->cap * sizeof(void *));
         d->values = realloc(d->values, d->cap * sizeof(void *));
     }
-    d->keys[d->n] = CFRetain(key);
+    d->keys[d->n] = d->keyCallBacks ? CFRetain(key) : key;
     d->values[d->n++] = value;
 }
 
@@ -193,11 +206,14 @@ static void setOwned(Dict *d, const char *key, void *value) {
     CFRelease(value);
 }
 
+/* The frameworks look a key up by a constant of their own, which a dictionary that matches by
+ * pointer never holds. */
 static const void *lookup(Dict *d, const char *key) {
     if (!d) return NULL;
-    for (int i = 0; i < d->n; i++)
-        if (equalText(d->keys[i], key)) return d->values[i];
-    return NULL;
+    Str *k = string(key);
+    const void *value = CFDictionaryGetValue(d, k);
+    CFRelease(k);
+    return value;
 }
 
 /* CFNumber: kCFNumberSInt32Type 3, kCFNumberFloatType 12 */
@@ -230,9 +246,10 @@ const void *CFArrayGetValueAtIndex(Array *a, int i) { return a->items[i]; }
 
 void *CFBundleGetBundleWithIdentifier(void *identifier) { return &bundle; }
 
-void *CFBundleGetDataPointerForName(void *b, Str *name) {
-    if (equalText(name, "kCFCopyStringDictionaryKeyCallBacks")) return keyCallBacks;
-    if (equalText(name, "kCFTypeDictionaryValueCallBacks")) return valueCallBacks;
+const void *CFBundleGetDataPointerForName(void *b, Str *name) {
+    if (equalText(name, "kCFTypeDictionaryKeyCallBacks")) return kCFTypeDictionaryKeyCallBacks;
+    if (equalText(name, "kCFCopyStringDictionaryKeyCallBacks")) return kCFCopyStringDictionaryKeyCallBacks;
+    if (equalText(name, "kCFTypeDictionaryValueCallBacks")) return kCFTypeDictionaryValueCallBacks;
     return NULL;
 }
 
@@ -283,7 +300,7 @@ int CGGetDisplaysWithRect(Rect rect, uint32_t max, uint32_t *ids, uint32_t *coun
 }
 
 void *CGRectCreateDictionaryRepresentation(Rect r) {
-    Dict *d = CFDictionaryCreateMutable(NULL, 0, NULL, NULL);
+    Dict *d = typeDictionary();
     setOwned(d, "X", number(r.x));
     setOwned(d, "Y", number(r.y));
     setOwned(d, "Width", number(r.width));
@@ -322,7 +339,7 @@ void *CGWindowListCopyWindowInfo(int option, uint32_t relativeToWindow) {
                 continue;
             }
             XTranslateCoordinates(display, children[i], root, 0, 0, &x, &y, &child);
-            Dict *d = CFDictionaryCreateMutable(NULL, 0, NULL, NULL);
+            Dict *d = typeDictionary();
             int32_t id = (int32_t)children[i];
             Rect bounds = { x, y, a.width, a.height };
             setOwned(d, "kCGWindowNumber", CFNumberCreate(NULL, 3, &id));
