@@ -8,6 +8,14 @@ Namespace dortaTor.DesktopCapture
         Private WithEvents m_Protocol As SimpleProtocol
         Private m_Capture As IScreenCapture
         Private m_AudioClients() As AudioStreamerClient = New AudioStreamerClient() {}
+        ''' <summary>
+        ''' Guards m_AudioClients, whose array is replaced on each change.
+        ''' </summary>
+        Private m_AudioLock As New LockObject()
+        ''' <summary>
+        ''' Guards m_Capture from its check to its use, against a Setup or Stop of another client.
+        ''' </summary>
+        Private m_CaptureLock As New LockObject()
         Private m_Info As IScreenInfo
         Private Shared m_FPS As Integer
 
@@ -54,7 +62,7 @@ Namespace dortaTor.DesktopCapture
         End Function
 
         Private Sub _AddAudioClient(ByVal s As SimpleProtocol)
-            SyncLock m_AudioClients
+            SyncLock m_AudioLock
                 Dim clients As New List(Of AudioStreamerClient)()
 
                 Dim c As AudioStreamerClient
@@ -71,7 +79,7 @@ Namespace dortaTor.DesktopCapture
 
         Private Sub _RemoveAudioClient(ByVal s As SimpleProtocol)
 
-            SyncLock m_AudioClients
+            SyncLock m_AudioLock
                 Dim clients As New List(Of AudioStreamerClient)()
 
                 Dim c As AudioStreamerClient
@@ -106,40 +114,44 @@ Namespace dortaTor.DesktopCapture
 
                         Dim f As Setup = CType(e.GetObject(GetType(Setup)), Setup)
 
-                        Dim m_Old As IScreenCapture = m_Capture
-                        If (_IsWin()) Then
-                            m_Capture = New ScreenCapture(f.Window, f.Rectangle, f.ShowCursor, CType(f.CompressionFormat, Compression))
-                        Else
-                            m_Capture = New ScreenCaptureOSX(f.Window, f.Rectangle, f.ShowCursor, CType(f.CompressionFormat, Compression))
-                        End If
+                        SyncLock m_CaptureLock
+                            Dim m_Old As IScreenCapture = m_Capture
+                            If (_IsWin()) Then
+                                m_Capture = New ScreenCapture(f.Window, f.Rectangle, f.ShowCursor, CType(f.CompressionFormat, Compression))
+                            Else
+                                m_Capture = New ScreenCaptureOSX(f.Window, f.Rectangle, f.ShowCursor, CType(f.CompressionFormat, Compression))
+                            End If
 
-                        If Not m_Old Is Nothing Then
-                            m_Old.Dispose()
-                        End If
+                            If Not m_Old Is Nothing Then
+                                m_Old.Dispose()
+                            End If
+                        End SyncLock
 
                         e.Success = True
                         e.Message = "Setup Successful"
 
                     Case "Capture"
 
-                        If Not m_Capture Is Nothing Then
+                        SyncLock m_CaptureLock
+                            If Not m_Capture Is Nothing Then
 
-                            SyncLock m_Capture
+                                SyncLock m_Capture
 
-                                Dim r As CaptureResult = m_Capture.GetCompressed()
-                                If Not r Is Nothing Then
-                                    e.Response = False
-                                    Dim args() As String = New String() {CStr(r.Rectangle.Width), CStr(r.Rectangle.Height)}
-                                    Dim a As New SimpleProtocolArgs("Capture", args, r.Buffer)
-                                    s.Send(a)
-                                Else
-                                    e.Success = True
-                                    e.Message = "Not Ready"
-                                End If
-                            End SyncLock
-                        Else
-                            e.Message = "Capture Has Not Been Setup"
-                        End If
+                                    Dim r As CaptureResult = m_Capture.GetCompressed()
+                                    If Not r Is Nothing Then
+                                        e.Response = False
+                                        Dim args() As String = New String() {CStr(r.Rectangle.Width), CStr(r.Rectangle.Height)}
+                                        Dim a As New SimpleProtocolArgs("Capture", args, r.Buffer)
+                                        s.Send(a)
+                                    Else
+                                        e.Success = True
+                                        e.Message = "Not Ready"
+                                    End If
+                                End SyncLock
+                            Else
+                                e.Message = "Capture Has Not Been Setup"
+                            End If
+                        End SyncLock
 
                     Case "Windows"
 
@@ -190,10 +202,12 @@ Namespace dortaTor.DesktopCapture
                         End If
 
                     Case "Stop"
-                        If Not m_Capture Is Nothing Then
-                            m_Capture.Dispose()
-                            m_Capture = Nothing
-                        End If
+                        SyncLock m_CaptureLock
+                            If Not m_Capture Is Nothing Then
+                                m_Capture.Dispose()
+                                m_Capture = Nothing
+                            End If
+                        End SyncLock
 
                         e.Success = True
                         e.Message = "Stopped Successfully"
@@ -242,6 +256,10 @@ Namespace dortaTor.DesktopCapture
                     If Not m_Capture Is Nothing Then
                         m_Capture.Dispose()
                     End If
+
+                    For Each c As AudioStreamerClient In m_AudioClients
+                        c.Dispose()
+                    Next
                 End If
 
             End If
