@@ -41,7 +41,7 @@ Namespace dortaTor
         Private m_DisplayRunLoopMode As IntPtr
         Private m_Thread As Threading.Thread
         ''' <summary>
-        ''' The loop in _DisplayStreamThread runs until this becomes True.
+        ''' The loop in _DisplayStreamThread runs until this becomes True or the capture is disposed.
         ''' </summary>
         Private m_Stopped As Boolean
 
@@ -378,7 +378,8 @@ Namespace dortaTor
             Dim StreamRestart As DateTime = Now
             Dim recreateStream As Boolean = False
 
-            Do Until m_Stopped = True
+            ' Dispose can come before the stream exists, when stopping it has nothing to stop.
+            Do Until m_Stopped = True Or disposedValue
                 ' Returns after one source is handled or after 1 second, so the bounds check below
                 ' still runs when no frames arrive.
                 CG.CFRunLoopRunInMode(m_DisplayRunLoopMode, 1, True)
@@ -398,7 +399,7 @@ Namespace dortaTor
             ' Teardown stays on this thread because the source was added to this thread's run
             ' loop.
             _DestroyDisplayStream()
-            If recreateStream = True Then
+            If recreateStream = True And Not disposedValue Then
                 ' The new thread rebuilds everything from the updated m_CaptureRectangleF, and
                 ' this thread then ends.
                 _CreateDisplayStreamThread()

@@ -104,11 +104,14 @@ Public Class CaptureTests
         Close(blue)
     End Sub
 
-    <Fact>
-    Public Sub Stop_ends_the_capture()
+    <Theory>
+    <InlineData(True)>
+    <InlineData(False)>
+    Public Sub Stop_ends_the_capture(ByVal afterAFrame As Boolean)
         Using server As New CaptureServer(), c As New Client()
             c.Setup(0, New Rectangle(0, 0, 32, 32), False, Compression.LowJPEG)
-            Assert.Equal("Capture", c.Capture().Name)
+            ' Without a frame first, Stop comes before the capture thread has made its stream.
+            If afterAFrame Then Assert.Equal("Capture", c.Capture().Name)
             Assert.Equal("Ok", c.Request("Stop").Name)
             Threading.Thread.Sleep(300)
             CaptureServer.FPS = 0
