@@ -247,7 +247,6 @@ const void *CFArrayGetValueAtIndex(Array *a, int i) { return a->items[i]; }
 void *CFBundleGetBundleWithIdentifier(void *identifier) { return &bundle; }
 
 const void *CFBundleGetDataPointerForName(void *b, Str *name) {
-    if (equalText(name, "kCFTypeDictionaryKeyCallBacks")) return kCFTypeDictionaryKeyCallBacks;
     if (equalText(name, "kCFCopyStringDictionaryKeyCallBacks")) return kCFCopyStringDictionaryKeyCallBacks;
     if (equalText(name, "kCFTypeDictionaryValueCallBacks")) return kCFTypeDictionaryValueCallBacks;
     return NULL;
