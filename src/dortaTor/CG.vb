@@ -186,11 +186,11 @@ Public NotInheritable Class CG
 
         Try
             ' The id starts at 0, so a call that never writes it is caught by the check below.
-            Dim id As UInt32 = CType(0, UInt32)
+            Dim id As UInt32 = 0
             ' 255 is the level that turns the assertion on. The raw return code is kept only for
             ' the error message.
             result = IOPMAssertionCreateWithName(cfname, 255, cfdescription, id)
-            If CType(id, UInt32) = 0 Then
+            If id = 0 Then
                 Throw New Exception("DisableSleepError:" & CType(result, String))
             End If
         Finally
@@ -260,10 +260,10 @@ Public NotInheritable Class CG
 
 
     <System.Runtime.InteropServices.DllImport("/System/Library/Frameworks/ApplicationServices.framework/Versions/A/Frameworks/CoreGraphics.framework/CoreGraphics")>
-    Private Shared Function CGOpenGLDisplayMaskToDisplayID(ByVal displayID As Integer) As Integer
+    Private Shared Function CGOpenGLDisplayMaskToDisplayID(ByVal mask As Integer) As Integer
     End Function
-    Public Shared Function OpenGLDisplayMaskToID(displayID As Integer) As Integer
-        Return CGOpenGLDisplayMaskToDisplayID(displayID)
+    Public Shared Function OpenGLDisplayMaskToID(mask As Integer) As Integer
+        Return CGOpenGLDisplayMaskToDisplayID(mask)
     End Function
 
     ''' <summary>
@@ -384,7 +384,6 @@ Public NotInheritable Class CG
                                 ' released.
                                 Dim ownerNameValue As IntPtr = CFDictionaryGetValue(item, cfOwnerNameKey)
                                 If ownerNameValue <> IntPtr.Zero Then
-                                    Dim ownerName As String = CFStringToString(ownerNameValue)
                                     window.OwnerName = CFStringToString(ownerNameValue)
                                 End If
                             End If
