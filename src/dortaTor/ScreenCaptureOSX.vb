@@ -124,12 +124,12 @@ Namespace dortaTor
                 Dim rectDict As IntPtr = CG.CGRectCreateDictionaryRepresentation(srcRect)
 
                 If rectDict <> IntPtr.Zero Then
-                    Dim Key1String As IntPtr
-                    Dim keytemp As String = "kCGDisplayStreamSourceRect"
-                    Key1String = CG.CFStringCreateWithCharacters(IntPtr.Zero, keytemp, keytemp.Length)
-                    If Key1String <> IntPtr.Zero Then
-                        CG.CFDictionarySetValue(dictRef, Key1String, rectDict)
-                        CG.CFRelease(Key1String)
+                    Dim sourceRectKey As IntPtr
+                    Dim keyName As String = "kCGDisplayStreamSourceRect"
+                    sourceRectKey = CG.CFStringCreateWithCharacters(IntPtr.Zero, keyName, keyName.Length)
+                    If sourceRectKey <> IntPtr.Zero Then
+                        CG.CFDictionarySetValue(dictRef, sourceRectKey, rectDict)
+                        CG.CFRelease(sourceRectKey)
                     End If
                     CG.CFRelease(rectDict)
                 End If
@@ -137,12 +137,12 @@ Namespace dortaTor
                 ' The cursor is only ever set explicitly to off. When m_ShowCursor is True no key
                 ' is added.
                 If m_ShowCursor = False Then
-                    Dim Key2String As IntPtr
-                    Dim keytemp As String = "kCGDisplayStreamShowCursor"
-                    Key2String = CG.CFStringCreateWithCharacters(IntPtr.Zero, keytemp, keytemp.Length)
-                    If Key2String <> IntPtr.Zero Then
-                        CG.CFDictionarySetValue(dictRef, Key2String, OSXHelpers.Dlfcn.CFBooleanFalse())
-                        CG.CFRelease(Key2String)
+                    Dim showCursorKey As IntPtr
+                    Dim keyName As String = "kCGDisplayStreamShowCursor"
+                    showCursorKey = CG.CFStringCreateWithCharacters(IntPtr.Zero, keyName, keyName.Length)
+                    If showCursorKey <> IntPtr.Zero Then
+                        CG.CFDictionarySetValue(dictRef, showCursorKey, OSXHelpers.Dlfcn.CFBooleanFalse())
+                        CG.CFRelease(showCursorKey)
                     End If
                 End If
             End If
@@ -166,15 +166,15 @@ Namespace dortaTor
 
                         Dim keyName As String = "kCFCopyStringDictionaryKeyCallBacks"
                         Dim valueName As String = "kCFTypeDictionaryValueCallBacks"
-                        Dim kCFCopyStringDictionaryKeyCallBacks As IntPtr = CG.CFStringCreateWithCharacters(IntPtr.Zero, keyName, keyName.Length)
-                        Dim kCFTypeDictionaryValueCallBacks As IntPtr = CG.CFStringCreateWithCharacters(IntPtr.Zero, valueName, valueName.Length)
-                        If kCFCopyStringDictionaryKeyCallBacks <> IntPtr.Zero And kCFTypeDictionaryValueCallBacks <> IntPtr.Zero Then
+                        Dim keyCallBacksName As IntPtr = CG.CFStringCreateWithCharacters(IntPtr.Zero, keyName, keyName.Length)
+                        Dim valueCallBacksName As IntPtr = CG.CFStringCreateWithCharacters(IntPtr.Zero, valueName, valueName.Length)
+                        If keyCallBacksName <> IntPtr.Zero And valueCallBacksName <> IntPtr.Zero Then
                             ' Returns the addresses of the exported callback structures, which are
                             ' used directly as the dictionary callbacks.
-                            Dim cFCopyStringDictionaryKeyCallBacks As IntPtr = CG.CFBundleGetDataPointerForName(bundle, kCFCopyStringDictionaryKeyCallBacks)
-                            Dim cFTypeDictionaryValueCallBacks As IntPtr = CG.CFBundleGetDataPointerForName(bundle, kCFTypeDictionaryValueCallBacks)
-                            If cFCopyStringDictionaryKeyCallBacks <> IntPtr.Zero And cFTypeDictionaryValueCallBacks <> IntPtr.Zero Then
-                                m_CompressionDictionary = CG.CFDictionaryCreateMutable(IntPtr.Zero, 0, cFCopyStringDictionaryKeyCallBacks, cFTypeDictionaryValueCallBacks)
+                            Dim keyCallBacks As IntPtr = CG.CFBundleGetDataPointerForName(bundle, keyCallBacksName)
+                            Dim valueCallBacks As IntPtr = CG.CFBundleGetDataPointerForName(bundle, valueCallBacksName)
+                            If keyCallBacks <> IntPtr.Zero And valueCallBacks <> IntPtr.Zero Then
+                                m_CompressionDictionary = CG.CFDictionaryCreateMutable(IntPtr.Zero, 0, keyCallBacks, valueCallBacks)
                                 If m_CompressionDictionary <> IntPtr.Zero Then
                                     Dim cgNumber As IntPtr
                                     ' One-element array because Marshal.Copy copies from an array.
@@ -206,8 +206,8 @@ Namespace dortaTor
 
                                     If cgNumber <> IntPtr.Zero Then
                                         Dim kCGImageDestinationLossyCompressionQuality As IntPtr
-                                        Dim keyName2 As String = "kCGImageDestinationLossyCompressionQuality"
-                                        kCGImageDestinationLossyCompressionQuality = CG.CFStringCreateWithCharacters(IntPtr.Zero, keyName2, keyName2.Length)
+                                        Dim qualityKeyName As String = "kCGImageDestinationLossyCompressionQuality"
+                                        kCGImageDestinationLossyCompressionQuality = CG.CFStringCreateWithCharacters(IntPtr.Zero, qualityKeyName, qualityKeyName.Length)
 
                                         If kCGImageDestinationLossyCompressionQuality <> IntPtr.Zero Then
                                             CG.CFDictionarySetValue(m_CompressionDictionary, kCGImageDestinationLossyCompressionQuality, cgNumber)
@@ -221,8 +221,8 @@ Namespace dortaTor
                             End If
                             ' Only the name strings are released. The looked-up pointers belong to
                             ' the bundle.
-                            CG.CFRelease(kCFCopyStringDictionaryKeyCallBacks)
-                            CG.CFRelease(kCFTypeDictionaryValueCallBacks)
+                            CG.CFRelease(keyCallBacksName)
+                            CG.CFRelease(valueCallBacksName)
                         End If
                     End If
                     CG.CFRelease(Carbon)
@@ -306,13 +306,12 @@ Namespace dortaTor
                     m_DisplayRunLoop = CG.CGDisplayStreamGetRunLoopSource(m_DisplayStream)
                     If m_DisplayRunLoop <> IntPtr.Zero Then
                         Dim modeString As String = "kCFRunLoopDefaultMode"
-                        Dim defaultMode As IntPtr = CG.CFStringCreateWithCharacters(IntPtr.Zero, modeString, modeString.Length)
                         ' Kept for CFRunLoopRunInMode and for removing the source, and released in
                         ' _DestroyDisplayStream.
-                        m_DisplayRunLoopMode = defaultMode
+                        m_DisplayRunLoopMode = CG.CFStringCreateWithCharacters(IntPtr.Zero, modeString, modeString.Length)
                         If m_DisplayRunLoopMode <> IntPtr.Zero Then
                             CG.CFRunLoopAddSource(runLoop, m_DisplayRunLoop, m_DisplayRunLoopMode)
-                            Dim err As Int32 = CG.CGDisplayStreamStart(m_DisplayStream)
+                            CG.CGDisplayStreamStart(m_DisplayStream)
                         End If
                     End If
                 End If
@@ -411,8 +410,7 @@ Namespace dortaTor
         ''' </summary>
         Public Function GetCompressed() As DesktopCapture.CaptureResult Implements IScreenCapture.GetCompressed
             If m_ReadQueue.Count > 0 Then
-                Dim result As DesktopCapture.CaptureResult = m_ReadQueue.Dequeue()
-                Return result
+                Return m_ReadQueue.Dequeue()
             End If
             Return Nothing
         End Function
