@@ -1,5 +1,3 @@
-Imports System.Runtime.InteropServices
-Imports System.Drawing.Imaging
 Namespace dortaTor.DesktopCapture
 
     Public Class CaptureServer
@@ -96,9 +94,9 @@ Namespace dortaTor.DesktopCapture
         End Sub
 
         Private Sub m_Protocol_Closed(ByVal sender As Object, ByVal e As System.EventArgs) Handles m_Protocol.Closed
-            Dim ac As SimpleProtocol = CType(sender, SimpleProtocol)
-            If Not ac Is Nothing Then
-                _RemoveAudioClient(ac)
+            Dim s As SimpleProtocol = CType(sender, SimpleProtocol)
+            If Not s Is Nothing Then
+                _RemoveAudioClient(s)
             End If
         End Sub
 
@@ -115,15 +113,15 @@ Namespace dortaTor.DesktopCapture
                         Dim f As Setup = CType(e.GetObject(GetType(Setup)), Setup)
 
                         SyncLock m_CaptureLock
-                            Dim m_Old As IScreenCapture = m_Capture
+                            Dim old As IScreenCapture = m_Capture
                             If (_IsWin()) Then
                                 m_Capture = New ScreenCapture(f.Window, f.Rectangle, f.ShowCursor, CType(f.CompressionFormat, Compression))
                             Else
                                 m_Capture = New ScreenCaptureOSX(f.Window, f.Rectangle, f.ShowCursor, CType(f.CompressionFormat, Compression))
                             End If
 
-                            If Not m_Old Is Nothing Then
-                                m_Old.Dispose()
+                            If Not old Is Nothing Then
+                                old.Dispose()
                             End If
                         End SyncLock
 
@@ -222,7 +220,7 @@ Namespace dortaTor.DesktopCapture
                         Dim v As New VersionInfo()
                         v.Version = System.Reflection.Assembly.GetExecutingAssembly().GetName().Version.ToString()
                         v.OSVersion = System.Environment.OSVersion.Version.ToString()
-                        v.OSPlatform = System.Environment.OSVersion.Platform().ToString()
+                        v.OSPlatform = System.Environment.OSVersion.Platform.ToString()
                         e.Response = False
                         s.Send("Version", Nothing, v)
 
