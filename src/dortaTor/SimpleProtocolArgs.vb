@@ -68,7 +68,7 @@ Namespace dortaTor
             Set(value As Byte())
                 m_Data = value
                 ' Nothing leaves the previous DataLength unchanged.
-                If value Is Nothing = False Then
+                If value IsNot Nothing Then
                     m_DataLength = value.Length
                 End If
             End Set
@@ -78,7 +78,7 @@ Namespace dortaTor
             m_Name = name
             m_Arguments = args
             m_Data = bdata
-            If m_Data Is Nothing = False Then
+            If m_Data IsNot Nothing Then
                 m_DataLength = bdata.Length
             End If
         End Sub
@@ -105,7 +105,7 @@ Namespace dortaTor
             End If
             ' The message is the joined arguments, or the word Error when there are none.
             If m_Name = "Error" Then
-                If m_Arguments Is Nothing = True Then
+                If m_Arguments Is Nothing Then
                     m_Exception = New SimpleProtocolException(m_Name)
                 Else
                     m_Exception = New SimpleProtocolException(String.Join(" ", m_Arguments))
