@@ -1,5 +1,4 @@
 Imports System.Drawing
-Imports System.Runtime.InteropServices
 
 Namespace dortaTor
     Public Class ScreenInfoOSX
